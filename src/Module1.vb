@@ -48,6 +48,7 @@ Module Module1
         Console.WriteLine(fecha2sql(Now))
         ' MultipleActiveResultSets is required because evaluarNiveles2 runs further commands on cn
         ' while the sqlr2 reader is still open.
+        cn = New SqlConnection
         cn.ConnectionString = "Data Source=" + servidor + ";Initial Catalog=dbST;Integrated Security=SSPI;MultipleActiveResultSets=true"
         Try
             cn.Open()
@@ -57,6 +58,10 @@ Module Module1
         End Try
 
 
+        Objws = New datos_st.SkyTrkServiceClient
+        ObjErr = New datos_st.SkyTrkServiceClient
+        cmd = New SqlCommand
+        TS = New TimeSpan(0, 5, 0)
         ' Applied to Objws's binding only, so a full hour of readings fits in one reply; TS sets
         ' how long a send may take.
         CType(Objws.Endpoint.Binding, WSHttpBinding).MaxReceivedMessageSize = 65503600

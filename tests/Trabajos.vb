@@ -1,0 +1,92 @@
+Imports System.Data.SqlClient
+Imports System.IO
+Imports System.ServiceModel
+Imports Xunit
+
+' Starts the SQL Server and SkyTracking stand-ins once, in a folder of their own.
+Public Class Entorno
+    Implements IDisposable
+    Public ReadOnly carpeta As String = Path.Combine(Path.GetTempPath(), "extraerDatosST-" + Guid.NewGuid().ToString("N"))
+    Public ReadOnly config As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "extraerDatosST.exe.config")
+    Public servicio As ServiceHost
+    Public ReadOnly cn As New SqlConnection("Data Source=localhost,1433;Initial Catalog=dbST;Integrated Security=SSPI;MultipleActiveResultSets=true;Enlist=false")
+
+    Public Sub New()
+        Directory.CreateDirectory(carpeta)
+        Environment.SetEnvironmentVariable("NTLM_USER_FILE", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ntlm_usuario"))
+        Dim servidor As New ServidorSql(carpeta, 1433)
+        servicio = ServicioST.Iniciar(carpeta, config)
+        cn.Open()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        servicio.Close()
+        cn.Close()
+    End Sub
+End Class
+
+' Each job run as the program is started: mono extraerDatosST.exe in a folder of its own.
+Public Class Trabajos
+    Implements IClassFixture(Of Entorno)
+    Private ReadOnly e As Entorno
+    Private salida, dir As String
+
+    Public Sub New(e As Entorno)
+        Me.e = e
+        For Each tabla In {"datosCAN", "fallas", "actualizaciones", "MedidoresMalos"}
+            Valor("delete from " + tabla)
+        Next
+    End Sub
+
+    Private Function Valor(sql As String, Optional matricula As String = "") As Object
+        Using c As New SqlCommand(sql, e.cn)
+            c.Parameters.AddWithValue("@m", matricula)
+            Return c.ExecuteScalar()
+        End Using
+    End Function
+
+    ' lecturas: Matricula,FecUltPos,Nivel,Combustible_Total,Kms,Horas_Motor,Velocidad,EstadoMotor;
+    ' fallas: Matricula,CodigoError,FMI,Fecha.
+    Private Sub Servicio(lecturas As String(), Optional fallas As String() = Nothing)
+        File.WriteAllLines(Path.Combine(e.carpeta, "lecturas.csv"), {"Matricula,FecUltPos,Nivel,Combustible_Total,Kms,Horas_Motor,Velocidad,EstadoMotor,Lat,Lon"}.Concat(lecturas.Select(Function(l) l + ",-34.6,-58.4")))
+        File.WriteAllLines(Path.Combine(e.carpeta, "fallas.csv"), {"Matricula,CodigoError,FMI,Fecha,Marca,Modelo,Contador,MIL,Protect,Stop,Warning"}.Concat(If(fallas, {}).Select(Function(l) l + ",Scania,R450,2,1,0,0,1")))
+    End Sub
+
+    Private Sub Correr(ParamArray args As String())
+        dir = Path.Combine(e.carpeta, Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(dir)
+        File.WriteAllLines(Path.Combine(dir, "C:\configuracionST.txt"), {dir + "/", "localhost,1433", "st.log", "st.msg", "0"})
+        Dim inicio As New ProcessStartInfo("mono", String.Join(" ", {Path.ChangeExtension(e.config, Nothing)}.Concat(args).Select(Function(a) """" + a + """")))
+        inicio.WorkingDirectory = dir
+        inicio.UseShellExecute = False
+        inicio.RedirectStandardOutput = True
+        Using p = Process.Start(inicio)
+            salida = p.StandardOutput.ReadToEnd()
+            p.WaitForExit()
+            Assert.Equal(0, p.ExitCode)
+        End Using
+    End Sub
+
+    Private Function Archivo(nombre As String) As String
+        Return If(File.Exists(Path.Combine(dir, nombre)), File.ReadAllText(Path.Combine(dir, nombre)), Nothing)
+    End Function
+
+    <Fact>
+    Public Sub CargaPorRangoEnVentanasDeUnaHoraReemplazaAlRepetir()
+        Servicio({"AB 1,01/12/2026 10:15,70,1500,1200,850,40,1", "AB 1,01/12/2026 11:20,69,1501,1210,851,0,0", "AB 1,01/12/2026 12:40,68,1502,1220,852,30,1"},
+                 {"AB 1,131172,3,01/12/2026 10:40"})
+        For vez = 1 To 2
+            Correr("01/12/2026 10:00", "01/12/2026 12:30")
+            Assert.Equal(2L, Valor("select count(*) from datosCAN where Matricula=@m", "AB 1"))
+            Assert.Equal(0L, Valor("select count(*) from datosCAN where Velocidad=0"))
+            Assert.Equal(1L, Valor("select count(*) from fallas where CodigoError=100 and FMI=26 and Matricula=@m", "AB 1"))
+        Next
+        Dim ventanas = salida.Split(CChar(vbLf)).Where(Function(l) l.StartsWith("Nro:")).ToArray()
+        Assert.Equal(3, ventanas.Length)
+        For h = 0 To 2
+            Assert.Contains(" desde:" + New DateTime(2026, 12, 1, 10 + h, 1, 0).ToString + " hasta:" + New DateTime(2026, 12, 1, 11 + h, 0, 0).ToString, ventanas(h))
+        Next
+        Assert.Contains("Fallas Nro Registros:1", Archivo("st.log"))
+        Assert.Equal(vbLf, Archivo("st.msg").Replace(vbCr, ""))
+    End Sub
+End Class
