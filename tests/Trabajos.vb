@@ -89,4 +89,70 @@ Public Class Trabajos
         Assert.Contains("Fallas Nro Registros:1", Archivo("st.log"))
         Assert.Equal(vbLf, Archivo("st.msg").Replace(vbCr, ""))
     End Sub
+
+    <Fact>
+    Public Sub SoloFallasEscribeSoloFallasSinEvaluar()
+        Servicio({"AB 2,01/12/2026 10:15,70,1500,1200,850,40,1"}, {"AB 2,629,12,01/12/2026 10:40"})
+        Correr("01/12/2026 10:00", "01/12/2026 11:00", "SOLOFALLAS")
+        Assert.Equal(1L, Valor("select count(*) from fallas where Matricula=@m", "AB 2"))
+        Assert.Equal(0L, Valor("select count(*) from datosCAN"))
+        Assert.Null(Archivo("st.msg"))
+    End Sub
+
+    <Fact>
+    Public Sub SinArgumentosSigueDesdeLaUltimaLecturaGuardada()
+        Dim ahora = Now
+        Dim hace = Function(m As Integer) "AB 3," + fecha2ST(ahora.AddMinutes(-m)) + ",70,1500,1200,850,40,1"
+        Servicio({hace(90)})
+        Correr(fecha2ST(ahora.AddMinutes(-95)), fecha2ST(ahora.AddMinutes(-85)))
+        Servicio({hace(120), hace(90), hace(10)})
+        Correr()
+        Assert.Equal(2L, Valor("select count(*) from datosCAN where Matricula=@m", "AB 3"))
+        Assert.Equal(ahora.AddMinutes(-10).ToString("HH:mm"), CDate(Valor("select max(FecUltPos) from datosCAN")).ToString("HH:mm"))
+    End Sub
+
+    <Fact>
+    Public Sub LaEvaluacionMarcaExtraccionesYTanqueosDeLaUltimaHora()
+        Dim hace = Function(m As Integer) fecha2ST(Now.AddMinutes(-m))
+        Valor("insert into MedidoresMalos (Matricula) values (@m)", "AB 6")
+        Servicio({"AB 4," + hace(40) + ",70,1500,1200.3,850,20,1", "AB 4," + hace(20) + ",55,1500,1200.8,850,20,1",
+                  "AB 5," + hace(20) + ",50,900,300,100,0,1", "AB 5," + hace(5) + ",90,900,300,100,0,1",
+                  "AB 6," + hace(40) + ",70,1500,1200.3,850,20,1", "AB 6," + hace(20) + ",55,1500,1200.8,850,20,1"})
+        Correr(hace(60), hace(0))
+        Assert.Equal(1L, Valor("select count(*) from actualizaciones"))
+        Assert.Equal(1L, Valor("select count(*) from actualizaciones where Matricula=@m", "AB 4"))
+        Assert.Contains("AB 4 70% ->55%", Archivo("st.msg"))
+        Assert.Contains("AB 5 posible tanqueo", Archivo("st.msg"))
+        Assert.DoesNotContain("AB 6", Archivo("st.msg"))
+    End Sub
+
+    <Fact>
+    Public Sub UnRangoDentroDeUnaHoraEsUnaVentanaYElConsumoSumaLosAumentosInteriores()
+        Servicio({"AB 7,01/12/2026 10:00,50,90,1200,850,40,1", "AB 7,01/12/2026 10:10,50,100,1200,850,40,1", "AB 7,01/12/2026 10:20,50,104,1200,850,40,1",
+                  "AB 7,01/12/2026 10:30,50,103,1200,850,40,1", "AB 7,01/12/2026 10:40,50,110,1200,850,40,1", "AB 7,01/12/2026 10:50,50,500,1200,850,40,1"})
+        Correr("01/12/2026 10:00", "01/12/2026 10:50")
+        Assert.Equal(1, salida.Split(CChar(vbLf)).Count(Function(l) l.StartsWith("Nro:6 desde:" + New DateTime(2026, 12, 1, 10, 0, 0).ToString + " hasta:" + New DateTime(2026, 12, 1, 10, 50, 0).ToString)))
+        Assert.Equal(11.0, consumo_fechas(e.cn, "AB-7", New DateTime(2026, 12, 1, 10, 0, 0), New DateTime(2026, 12, 1, 10, 50, 0)))
+    End Sub
+
+    <Fact>
+    Public Sub ConElServicioCaidoRegistraElErrorYTermina()
+        e.servicio.Close()
+        Try
+            Correr("01/12/2026 10:00", "01/12/2026 10:30")
+        Finally
+            e.servicio = ServicioST.Iniciar(e.carpeta, e.config)
+        End Try
+        Assert.Contains("No lee el web service de skytracking", Archivo("st.log"))
+        Assert.Contains("No lee codigo de falla en el web service de skytracking", Archivo("st.log"))
+    End Sub
+
+    <Fact>
+    Public Sub ConOtroNumeroDeArgumentosNoHaceNada()
+        Servicio({"AB 8,01/12/2026 10:15,70,1500,1200,850,40,1"})
+        Correr("01/12/2026 10:00")
+        Assert.Equal(0L, Valor("select count(*) from datosCAN"))
+        Assert.Null(Archivo("st.log"))
+        Assert.Null(Archivo("st.msg"))
+    End Sub
 End Class
