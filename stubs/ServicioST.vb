@@ -36,7 +36,7 @@ Public Class ServicioST
     Private Function Leer(Of T As New)(archivo As String, campoFecha As String, matricula As String, desde As String, hasta As String) As T()
         Dim lineas = File.ReadAllLines(Path.Combine(carpeta, archivo))
         Dim campos = lineas(0).Split(","c).Select(Function(c) GetType(T).GetField(c)).ToArray()
-        Dim resultado As New List(Of T)
+        Dim resultado As New List(Of T), d1 = DateTime.ParseExact(desde, formato, CultureInfo.InvariantCulture), d2 = DateTime.ParseExact(hasta, formato, CultureInfo.InvariantCulture)
         For Each linea In lineas.Skip(1)
             Dim valores = linea.Split(","c), fila As New T()
             For i = 0 To campos.Length - 1
@@ -44,7 +44,7 @@ Public Class ServicioST
                 campo.SetValue(fila, If(campo.FieldType Is GetType(DateTime), DateTime.ParseExact(valores(i), formato, CultureInfo.InvariantCulture), Convert.ChangeType(valores(i), campo.FieldType, CultureInfo.InvariantCulture)))
             Next
             Dim fecha = CDate(GetType(T).GetField(campoFecha).GetValue(fila))
-            If fecha >= DateTime.ParseExact(desde, formato, CultureInfo.InvariantCulture) AndAlso fecha <= DateTime.ParseExact(hasta, formato, CultureInfo.InvariantCulture) AndAlso
+            If fecha >= d1 AndAlso fecha <= d2 AndAlso
                 (matricula = "" OrElse matricula = CStr(GetType(T).GetField("Matricula").GetValue(fila))) Then resultado.Add(fila)
         Next
         Return resultado.ToArray()
