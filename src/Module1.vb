@@ -248,7 +248,7 @@ Module Module1
                                 If cmd.ExecuteScalar() = 0 Then
                                     ' The ni column receives nf (the later level) and the nf
                                     ' column receives ni (the earlier one).
-                                    cmdSql = "INSERT INTO [dbST].[dbo].[actualizaciones] ([Matricula],[FecUltPos],[ni],[nf],actualizacion) VALUES(@Matricula,'" + fecha2sql(CDate(combustible)) + "'," & nf & "," & ni & ", 'Extraccion')"
+                                    cmdSql = "INSERT INTO [dbST].[dbo].[actualizaciones] ([Matricula],[FecUltPos],[ni],[nf],actualizacion) VALUES(@Matricula,'" + fecha2sql(CDate(combustible)) + "'," & Str(nf) & "," & Str(ni) & ", 'Extraccion')"
                                     cmd.CommandText = cmdSql
                                     cmd.Connection = cn
                                     cmd.ExecuteNonQuery()
@@ -270,7 +270,7 @@ Module Module1
 
                             End If
                         Catch es As Exception
-
+                            guardar_log("No evalua los niveles de " & dr("Matricula") & ": " & es.Message)
                         End Try
                         ' The current row becomes the later side of the next pair; this shift runs
                         ' even when the checks above threw.
@@ -281,7 +281,7 @@ Module Module1
                         velocidad = CStr(velAct)
                     Loop
                 Catch eg As Exception
-
+                    guardar_log("No evalua los niveles de " & dr("Matricula") & ": " & eg.Message)
                 End Try
 
                 sqlr2.Close()
@@ -345,7 +345,7 @@ Module Module1
                     cmd = New SqlCommand(cmdSql, cn)
                     cmd.Parameters.AddWithValue("@Matricula", dr("Matricula"))
                     If cmd.ExecuteScalar() = 0 Then
-                        cmdSql = "INSERT INTO [dbST].[dbo].[actualizaciones] ([Matricula],[FecUltPos],[ni],[nf],actualizacion) VALUES(@Matricula,'" + fecha2sql(CDate(combustible)) + "'," & nivelAnt & "," & ni & ", 'Extraccion')"
+                        cmdSql = "INSERT INTO [dbST].[dbo].[actualizaciones] ([Matricula],[FecUltPos],[ni],[nf],actualizacion) VALUES(@Matricula,'" + fecha2sql(CDate(combustible)) + "'," & Str(nivelAnt) & "," & Str(ni) & ", 'Extraccion')"
                         cmd.CommandText = cmdSql
                         cmd.Connection = cn
                         cmd.ExecuteNonQuery()
@@ -360,7 +360,7 @@ Module Module1
                     guardar_log(msg)
                 End If
             Catch es As Exception
-
+                guardar_log("No evalua los niveles de " & dr("Matricula") & ": " & es.Message)
             End Try
             sqlr2.Close()
             sqlr2 = Nothing
@@ -397,7 +397,7 @@ Module Module1
             cmdStr = "INSERT INTO [dbST].[dbo].[datosCAN] ([Combustible_Total],[EstadoMotor],[FecUltPos],[Horas_Motor],[Kms],[Lat],[Lon],[Matricula],[Nivel] ,[Velocidad]) VALUES("
             For i = 0 To datos.Count - 1
                 With datos(i)
-                    cmdvar = CStr(.Combustible_Total) + "," + CStr(.EstadoMotor) + ",'" + fecha2sql(CDate(.FecUltPos)) + "'," + CStr(.Horas_Motor) + "," + CStr(.Kms) + ",@Lat,@Lon,@Matricula," + CStr(.Nivel) + "," + CStr(.Velocidad)
+                    cmdvar = Str(.Combustible_Total) + "," + CStr(.EstadoMotor) + ",'" + fecha2sql(CDate(.FecUltPos)) + "'," + CStr(.Horas_Motor) + "," + Str(.Kms) + ",@Lat,@Lon,@Matricula," + Str(.Nivel) + "," + Str(.Velocidad)
                     cmd.Parameters.Clear()
                     cmd.Parameters.AddWithValue("@Lat", If(.Lat, ""))
                     cmd.Parameters.AddWithValue("@Lon", If(.Lon, ""))
@@ -486,6 +486,7 @@ Module Module1
             End If
             p = p + 1
         Loop
+        Sqr.Close()
         consumo_fechas = consut
     End Function
     Sub guardar_log(valor As String)

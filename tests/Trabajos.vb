@@ -30,6 +30,8 @@ Public Class Trabajos
     Implements IClassFixture(Of Entorno)
     Private ReadOnly e As Entorno
     Private salida, dir As String
+    ' The locale the program runs under (LC_ALL); es_AR writes decimals with a comma.
+    Private cultura As String
 
     Public Sub New(e As Entorno)
         Me.e = e
@@ -60,6 +62,7 @@ Public Class Trabajos
         inicio.WorkingDirectory = dir
         inicio.UseShellExecute = False
         inicio.RedirectStandardOutput = True
+        If cultura <> "" Then inicio.EnvironmentVariables("LC_ALL") = cultura
         Using p = Process.Start(inicio)
             salida = p.StandardOutput.ReadToEnd()
             p.WaitForExit()
@@ -73,11 +76,12 @@ Public Class Trabajos
 
     <Fact>
     Public Sub CargaPorRangoEnVentanasDeUnaHoraReemplazaAlRepetir()
-        Servicio({"AB 1,01/12/2026 10:15,70,1500,1200,850,40,1", "AB 1,01/12/2026 11:20,69,1501,1210,851,0,0", "AB 1,01/12/2026 12:40,68,1502,1220,852,30,1"},
+        Servicio({"AB 1,01/12/2026 10:15,70.5,1500.5,1200.3,850,40.5,1", "AB 1,01/12/2026 11:20,69,1501,1210,851,0,0", "AB 1,01/12/2026 12:40,68,1502,1220,852,30,1"},
                  {"AB 1,131172,3,01/12/2026 10:40"})
-        For vez = 1 To 2
+        For Each cultura In {"es_AR.UTF-8", Nothing}
             Correr("01/12/2026 10:00", "01/12/2026 12:30")
             Assert.Equal(2L, Valor("select count(*) from datosCAN where Matricula=@m", "AB 1"))
+            Assert.Equal(1L, Valor("select count(*) from datosCAN where Nivel=70.5 and Combustible_Total=1500.5 and Kms=1200.3 and Velocidad=40.5"))
             Assert.Equal(0L, Valor("select count(*) from datosCAN where Velocidad=0"))
             Assert.Equal(1L, Valor("select count(*) from fallas where CodigoError=100 and FMI=26 and Matricula=@m", "AB 1"))
         Next
@@ -115,13 +119,14 @@ Public Class Trabajos
     Public Sub LaEvaluacionMarcaExtraccionesYTanqueosDeLaUltimaHora()
         Dim hace = Function(m As Integer) fecha2ST(Now.AddMinutes(-m))
         Valor("insert into MedidoresMalos (Matricula) values (@m)", "AB 6")
-        Servicio({"AB 4," + hace(40) + ",70,1500,1200.3,850,20,1", "AB 4," + hace(20) + ",55,1500,1200.8,850,20,1",
+        Servicio({"AB 4," + hace(40) + ",70.5,1500,1200.3,850,20,1", "AB 4," + hace(20) + ",55.5,1500,1200.8,850,20,1",
                   "AB 5," + hace(20) + ",50,900,300,100,0,1", "AB 5," + hace(5) + ",90,900,300,100,0,1",
                   "AB 6," + hace(40) + ",70,1500,1200.3,850,20,1", "AB 6," + hace(20) + ",55,1500,1200.8,850,20,1"})
+        cultura = "es_AR.UTF-8"
         Correr(hace(60), hace(0))
         Assert.Equal(1L, Valor("select count(*) from actualizaciones"))
-        Assert.Equal(1L, Valor("select count(*) from actualizaciones where Matricula=@m", "AB 4"))
-        Assert.Contains("AB 4 70% ->55%", Archivo("st.msg"))
+        Assert.Equal(1L, Valor("select count(*) from actualizaciones where ni=55.5 and nf=70.5 and Matricula=@m", "AB 4"))
+        Assert.Contains("AB 4 70,5% ->55,5%", Archivo("st.msg"))
         Assert.Contains("AB 5 posible tanqueo", Archivo("st.msg"))
         Assert.DoesNotContain("AB 6", Archivo("st.msg"))
     End Sub
