@@ -36,16 +36,18 @@ Public Class ServicioST
     Private Function Leer(Of T As New)(archivo As String, campoFecha As String, matricula As String, desde As String, hasta As String) As T()
         Dim lineas = File.ReadAllLines(Path.Combine(carpeta, archivo))
         Dim campos = lineas(0).Split(","c).Select(Function(c) GetType(T).GetField(c)).ToArray()
-        Dim resultado As New List(Of T), d1 = DateTime.ParseExact(desde, formato, CultureInfo.InvariantCulture), d2 = DateTime.ParseExact(hasta, formato, CultureInfo.InvariantCulture)
+        Dim leerFecha = Function(texto As String) DateTime.ParseExact(texto, formato, CultureInfo.InvariantCulture)
+        Dim campoDeFecha = GetType(T).GetField(campoFecha), campoMatricula = GetType(T).GetField("Matricula")
+        Dim resultado As New List(Of T), d1 = leerFecha(desde), d2 = leerFecha(hasta)
         For Each linea In lineas.Skip(1)
             Dim valores = linea.Split(","c), fila As New T()
             For i = 0 To campos.Length - 1
                 Dim campo = campos(i)
-                campo.SetValue(fila, If(campo.FieldType Is GetType(DateTime), DateTime.ParseExact(valores(i), formato, CultureInfo.InvariantCulture), Convert.ChangeType(valores(i), campo.FieldType, CultureInfo.InvariantCulture)))
+                campo.SetValue(fila, If(campo.FieldType Is GetType(DateTime), leerFecha(valores(i)), Convert.ChangeType(valores(i), campo.FieldType, CultureInfo.InvariantCulture)))
             Next
-            Dim fecha = CDate(GetType(T).GetField(campoFecha).GetValue(fila))
+            Dim fecha = CDate(campoDeFecha.GetValue(fila))
             If fecha >= d1 AndAlso fecha <= d2 AndAlso
-                (matricula = "" OrElse matricula = CStr(GetType(T).GetField("Matricula").GetValue(fila))) Then resultado.Add(fila)
+                (matricula = "" OrElse matricula = CStr(campoMatricula.GetValue(fila))) Then resultado.Add(fila)
         Next
         Return resultado.ToArray()
     End Function
