@@ -121,8 +121,8 @@ Module Module1
     End Sub
     Sub fallas(dDesde As DateTime, dhasta As DateTime)
         Dim n As Long = 0
-        Dim i, FMI As Integer
-        Dim datoAnt As Integer
+        Dim i, codigoError As Integer
+        Dim valorFMI As Integer
         Dim srfecha1, srfecha2 As String
         srfecha1 = fecha2ST(dDesde)
         srfecha2 = fecha2ST(dhasta)
@@ -149,10 +149,10 @@ Module Module1
                     ' CodigoError is split in two. The low 16 bits go to the CodigoError column,
                     ' and the high part plus FMI × 8 goes to the FMI column. E.g. 131172 with FMI
                     ' 3 gives 100 and 2 + 24 = 26.
-                    FMI = CInt(.CodigoError Mod 65536)
-                    datoAnt = CInt((.CodigoError \ 65536) + (CDbl(.FMI) * 8))
-                    cmdvar = "@Matricula," + CStr(FMI) + "," + CStr(.Contador) + ",'" + fecha2sql(.Fecha) + "',"
-                    cmdvar = cmdvar + CStr(datoAnt) + ",@Marca," + CStr(.MIL) + ",@Modelo," + CStr(.Protect) + "," + CStr(.Stop) + "," + CStr(.Warning)
+                    codigoError = CInt(.CodigoError Mod 65536)
+                    valorFMI = CInt((.CodigoError \ 65536) + (CDbl(.FMI) * 8))
+                    cmdvar = "@Matricula," + CStr(codigoError) + "," + CStr(.Contador) + ",'" + fecha2sql(.Fecha) + "',"
+                    cmdvar = cmdvar + CStr(valorFMI) + ",@Marca," + CStr(.MIL) + ",@Modelo," + CStr(.Protect) + "," + CStr(.Stop) + "," + CStr(.Warning)
                     ' The shared cmd is reused for every row, so the previous row's parameters
                     ' must be cleared.
                     cmd.Parameters.Clear()
