@@ -170,20 +170,19 @@ Module Module1
 
     End Sub
     Sub evaluarNiveles2()
-        Dim horasReversa As Integer = 60
+        Dim minutosReversa As Integer = 60
         Dim cmdSql, fLimite As String
         Dim cmd, cmd2 As SqlCommand
         Dim dt As DataTable
         Dim dr As DataRow
         Dim sqlr As SqlDataReader
-        Dim combustible, FecUltPos, velocidad As String
-        Dim ni, nf, nivelAnt, km, kmAnt, horaMotor, horaMotorAnt, velAct As Double
+        Dim fecUltPosAnt, FecUltPos, velocidad As String
+        Dim ni, nf, kmAnt, km, horaMotorAnt, horaMotor, velAct As Double
         Dim msg As String
         Dim rpMsg As String = ""
 
-        ' horasReversa is applied as minutes, so only vehicles that reported in the last 60
-        ' minutes are evaluated.
-        fLimite = fecha2sql(DateAdd(DateInterval.Minute, -horasReversa, Now))
+        ' Only vehicles that reported in the last 60 minutes are evaluated.
+        fLimite = fecha2sql(DateAdd(DateInterval.Minute, -minutosReversa, Now))
         cmdSql = "Select Matricula from datosCAN where FecUltPos>='" + fLimite + "' group by matricula order by matricula"
         cmd = New SqlCommand(cmdSql, cn)
         cmd2 = New SqlCommand(cmdSql, cn)
@@ -216,9 +215,9 @@ Module Module1
                 sqlr2 = cmdb.ExecuteReader()
                 Try
                     If sqlr2.Read Then
-                        nivelAnt = CDbl(sqlr2("kms"))
-                        kmAnt = CDbl(sqlr2("Horas_Motor"))
-                        combustible = CStr(sqlr2("FecUltPos"))
+                        kmAnt = CDbl(sqlr2("kms"))
+                        horaMotorAnt = CDbl(sqlr2("Horas_Motor"))
+                        fecUltPosAnt = CStr(sqlr2("FecUltPos"))
                         velocidad = CStr(sqlr2("Velocidad"))
                         nf = CDbl(sqlr2("Nivel"))
                     End If
@@ -232,13 +231,12 @@ Module Module1
                         velAct = CDbl(sqlr2("Velocidad"))
                         Try
                             ' Rows come newest first, so nf is the later level and ni the earlier
-                            ' one. nivelAnt and kmAnt actually hold the later row's kms and
-                            ' Horas_Motor. A drop of more than 10 points while kms moved under 1
-                            ' and engine hours at most 1 counts as extraction, e.g. 70 -> 55 with
-                            ' kms 1200.3 -> 1200.8.
-                            If ni - nf > 10 And Math.Abs(kmAnt - horaMotor) <= 1 And Math.Abs(nivelAnt - km) < 1 Then
-                                msg = dr("Matricula") & " " & ni.ToString & "% ->" & nf.ToString & "% Vel:" & velocidad & "kph Fecha " & combustible.ToString
-                                cmdSql = "select count(*) from actualizaciones where FecUltPos>='" + fecha2sql(CDate(combustible)) + "' and Matricula=@Matricula"
+                            ' one, and the Ant values are the later row's. A drop of more than 10
+                            ' points while kms moved under 1 and engine hours at most 1 counts as
+                            ' extraction, e.g. 70 -> 55 with kms 1200.3 -> 1200.8.
+                            If ni - nf > 10 And Math.Abs(horaMotorAnt - horaMotor) <= 1 And Math.Abs(kmAnt - km) < 1 Then
+                                msg = dr("Matricula") & " " & ni.ToString & "% ->" & nf.ToString & "% Vel:" & velocidad & "kph Fecha " & fecUltPosAnt.ToString
+                                cmdSql = "select count(*) from actualizaciones where FecUltPos>='" + fecha2sql(CDate(fecUltPosAnt)) + "' and Matricula=@Matricula"
                                 cmd = New SqlCommand(cmdSql, cn)
                                 cmd.Parameters.AddWithValue("@Matricula", dr("Matricula"))
                                 ' Any actualizaciones row for this vehicle at or after the later
@@ -248,7 +246,7 @@ Module Module1
                                 If cmd.ExecuteScalar() = 0 Then
                                     ' The ni column receives nf (the later level) and the nf
                                     ' column receives ni (the earlier one).
-                                    cmdSql = "INSERT INTO [dbST].[dbo].[actualizaciones] ([Matricula],[FecUltPos],[ni],[nf],actualizacion) VALUES(@Matricula,'" + fecha2sql(CDate(combustible)) + "'," & Str(nf) & "," & Str(ni) & ", 'Extraccion')"
+                                    cmdSql = "INSERT INTO [dbST].[dbo].[actualizaciones] ([Matricula],[FecUltPos],[ni],[nf],actualizacion) VALUES(@Matricula,'" + fecha2sql(CDate(fecUltPosAnt)) + "'," & Str(nf) & "," & Str(ni) & ", 'Extraccion')"
                                     cmd.CommandText = cmdSql
                                     cmd.Connection = cn
                                     cmd.ExecuteNonQuery()
@@ -262,8 +260,8 @@ Module Module1
                             ' minutes. It is only logged and messaged, never stored in
                             ' actualizaciones.
                             If nf - ni > 20 And velocidad = 0 And nf > 80 Then
-                                If CDate(combustible) > DateAdd(DateInterval.Minute, -10, Now) Then
-                                    msg = dr("Matricula") & " posible tanqueo, Fecha " & combustible.ToString
+                                If CDate(fecUltPosAnt) > DateAdd(DateInterval.Minute, -10, Now) Then
+                                    msg = dr("Matricula") & " posible tanqueo, Fecha " & fecUltPosAnt.ToString
                                     rpMsg = rpMsg + vbLf + msg
                                     guardar_log(msg)
                                 End If
@@ -275,9 +273,9 @@ Module Module1
                         ' The current row becomes the later side of the next pair; this shift runs
                         ' even when the checks above threw.
                         nf = ni
-                        nivelAnt = km
-                        kmAnt = horaMotor
-                        combustible = FecUltPos
+                        kmAnt = km
+                        horaMotorAnt = horaMotor
+                        fecUltPosAnt = FecUltPos
                         velocidad = CStr(velAct)
                     Loop
                 Catch eg As Exception
@@ -294,18 +292,18 @@ Module Module1
         Call guardar_mensaje(rpMsg)
     End Sub
     Sub evaluarNiveles()
-        Dim horasReversa As Integer = 600
+        Dim minutosReversa As Integer = 600
         Dim cmdSql, fLimite As String
         Dim cmd As SqlCommand
         Dim dt As DataTable
         Dim dr As DataRow
         Dim sqlr As SqlDataReader
-        Dim combustible As String
+        Dim fecUltPosAnt As String
         Dim ni, nf, nivelAnt, km, kmAnt, horaMotor, horaMotorAnt, velocidad As Double
         Dim msg As String
         Dim rpMsg As String = ""
 
-        fLimite = fecha2sql(DateAdd(DateInterval.Minute, -horasReversa, Now))
+        fLimite = fecha2sql(DateAdd(DateInterval.Minute, -minutosReversa, Now))
         cmdSql = "Select Matricula from datosCAN where FecUltPos>='" + fLimite + "' group by matricula order by matricula"
         cmd = New SqlCommand(cmdSql, cn)
         dt = New DataTable()
@@ -330,7 +328,7 @@ Module Module1
                 nivelAnt = CDbl(sqlr2("Nivel"))
                 kmAnt = CDbl(sqlr2("kms"))
                 horaMotorAnt = CDbl(sqlr2("Horas_Motor"))
-                combustible = CStr(sqlr2("FecUltPos"))
+                fecUltPosAnt = CStr(sqlr2("FecUltPos"))
                 velocidad = CDbl(sqlr2("Velocidad"))
             End If
             If sqlr2.Read Then
@@ -340,12 +338,12 @@ Module Module1
             End If
             Try
                 If ni - nivelAnt > 10 And horaMotorAnt - horaMotor <= 1 And kmAnt - km < 1 Then
-                    msg = dr("Matricula") & " " & ni.ToString & "% ->" & nivelAnt.ToString & "% Vel:" & velocidad & "kph Fecha " & combustible.ToString
-                    cmdSql = "select count(*) from actualizaciones where FecUltPos>='" + fecha2sql(CDate(combustible)) + "' and Matricula=@Matricula"
+                    msg = dr("Matricula") & " " & ni.ToString & "% ->" & nivelAnt.ToString & "% Vel:" & velocidad & "kph Fecha " & fecUltPosAnt.ToString
+                    cmdSql = "select count(*) from actualizaciones where FecUltPos>='" + fecha2sql(CDate(fecUltPosAnt)) + "' and Matricula=@Matricula"
                     cmd = New SqlCommand(cmdSql, cn)
                     cmd.Parameters.AddWithValue("@Matricula", dr("Matricula"))
                     If cmd.ExecuteScalar() = 0 Then
-                        cmdSql = "INSERT INTO [dbST].[dbo].[actualizaciones] ([Matricula],[FecUltPos],[ni],[nf],actualizacion) VALUES(@Matricula,'" + fecha2sql(CDate(combustible)) + "'," & Str(nivelAnt) & "," & Str(ni) & ", 'Extraccion')"
+                        cmdSql = "INSERT INTO [dbST].[dbo].[actualizaciones] ([Matricula],[FecUltPos],[ni],[nf],actualizacion) VALUES(@Matricula,'" + fecha2sql(CDate(fecUltPosAnt)) + "'," & Str(nivelAnt) & "," & Str(ni) & ", 'Extraccion')"
                         cmd.CommandText = cmdSql
                         cmd.Connection = cn
                         cmd.ExecuteNonQuery()
@@ -355,7 +353,7 @@ Module Module1
                     cmd = Nothing
                 End If
                 If nivelAnt - ni > 20 And velocidad = 0 Then
-                    msg = dr("Matricula") & " posible tanqueo, Fecha " & combustible.ToString
+                    msg = dr("Matricula") & " posible tanqueo, Fecha " & fecUltPosAnt.ToString
                     rpMsg = rpMsg + vbLf + msg
                     guardar_log(msg)
                 End If
