@@ -41,8 +41,8 @@ Module Module1
         Dim n As Long
         Dim i As Integer
         Dim dDesde, dHasta, dia As DateTime
-        Dim diaDesde, mesDesde, anioDesde As String
-        Dim diaHasta, mesHasta, anioHasta As String
+        Dim diaDesde As String
+        Dim diaHasta As String
         Dim args As String() = System.Environment.GetCommandLineArgs()
         leerConfiguracion()
         Console.WriteLine(fecha2sql(Now))
@@ -175,7 +175,6 @@ Module Module1
         Dim cmd, cmd2 As SqlCommand
         Dim dt As DataTable
         Dim dr As DataRow
-        Dim sqlr As SqlDataReader
         Dim fecUltPosAnt, FecUltPos, velocidad As String
         Dim ni, nf, kmAnt, km, horaMotorAnt, horaMotor, velAct As Double
         Dim msg As String
@@ -185,7 +184,6 @@ Module Module1
         fLimite = fecha2sql(DateAdd(DateInterval.Minute, -minutosReversa, Now))
         cmdSql = "Select Matricula from datosCAN where FecUltPos>='" + fLimite + "' group by matricula order by matricula"
         cmd = New SqlCommand(cmdSql, cn)
-        cmd2 = New SqlCommand(cmdSql, cn)
         dt = New DataTable()
         dt.TableName = "Equipos"
         dt.Load(cmd.ExecuteReader)
@@ -197,7 +195,6 @@ Module Module1
         cmd = New SqlCommand(cmdSql, cn)
         cmd.ExecuteNonQuery()
         For Each dr In dt.Rows
-            cmd2 = Nothing
             cmd2 = New SqlCommand("SELECT count(Matricula) FROM [dbST].[dbo].[MedidoresMalos] where Matricula=@Matricula", cn)
             cmd2.Parameters.AddWithValue("@Matricula", dr("Matricula"))
             ' Vehicles listed in MedidoresMalos are skipped entirely.
@@ -235,7 +232,7 @@ Module Module1
                             ' points while kms moved under 1 and engine hours at most 1 counts as
                             ' extraction, e.g. 70 -> 55 with kms 1200.3 -> 1200.8.
                             If ni - nf > 10 And Math.Abs(horaMotorAnt - horaMotor) <= 1 And Math.Abs(kmAnt - km) < 1 Then
-                                msg = dr("Matricula") & " " & ni.ToString & "% ->" & nf.ToString & "% Vel:" & velocidad & "kph Fecha " & fecUltPosAnt.ToString
+                                msg = dr("Matricula") & " " & ni.ToString & "% ->" & nf.ToString & "% Vel:" & velocidad & "kph Fecha " & fecUltPosAnt
                                 cmdSql = "select count(*) from actualizaciones where FecUltPos>='" + fecha2sql(CDate(fecUltPosAnt)) + "' and Matricula=@Matricula"
                                 cmd = New SqlCommand(cmdSql, cn)
                                 cmd.Parameters.AddWithValue("@Matricula", dr("Matricula"))
@@ -261,7 +258,7 @@ Module Module1
                             ' actualizaciones.
                             If nf - ni > 20 And velocidad = 0 And nf > 80 Then
                                 If CDate(fecUltPosAnt) > DateAdd(DateInterval.Minute, -10, Now) Then
-                                    msg = dr("Matricula") & " posible tanqueo, Fecha " & fecUltPosAnt.ToString
+                                    msg = dr("Matricula") & " posible tanqueo, Fecha " & fecUltPosAnt
                                     rpMsg = rpMsg + vbLf + msg
                                     guardar_log(msg)
                                 End If
@@ -297,9 +294,8 @@ Module Module1
         Dim cmd As SqlCommand
         Dim dt As DataTable
         Dim dr As DataRow
-        Dim sqlr As SqlDataReader
         Dim fecUltPosAnt As String
-        Dim ni, nf, nivelAnt, km, kmAnt, horaMotor, horaMotorAnt, velocidad As Double
+        Dim ni, nivelAnt, km, kmAnt, horaMotor, horaMotorAnt, velocidad As Double
         Dim msg As String
         Dim rpMsg As String = ""
 
@@ -338,7 +334,7 @@ Module Module1
             End If
             Try
                 If ni - nivelAnt > 10 And horaMotorAnt - horaMotor <= 1 And kmAnt - km < 1 Then
-                    msg = dr("Matricula") & " " & ni.ToString & "% ->" & nivelAnt.ToString & "% Vel:" & velocidad & "kph Fecha " & fecUltPosAnt.ToString
+                    msg = dr("Matricula") & " " & ni.ToString & "% ->" & nivelAnt.ToString & "% Vel:" & velocidad & "kph Fecha " & fecUltPosAnt
                     cmdSql = "select count(*) from actualizaciones where FecUltPos>='" + fecha2sql(CDate(fecUltPosAnt)) + "' and Matricula=@Matricula"
                     cmd = New SqlCommand(cmdSql, cn)
                     cmd.Parameters.AddWithValue("@Matricula", dr("Matricula"))
@@ -353,7 +349,7 @@ Module Module1
                     cmd = Nothing
                 End If
                 If nivelAnt - ni > 20 And velocidad = 0 Then
-                    msg = dr("Matricula") & " posible tanqueo, Fecha " & fecUltPosAnt.ToString
+                    msg = dr("Matricula") & " posible tanqueo, Fecha " & fecUltPosAnt
                     rpMsg = rpMsg + vbLf + msg
                     guardar_log(msg)
                 End If
@@ -368,7 +364,6 @@ Module Module1
         Call guardar_mensaje(rpMsg)
     End Sub
     Sub cargarDatos(dDesde As DateTime, dhasta As DateTime)
-        Dim msg As String
         Dim n As Long = 0
         Dim i As Integer
         Dim srfecha1 As String
@@ -456,8 +451,8 @@ Module Module1
         Dim cmd As SqlCommand
         Dim cmdStr As String
         Dim Sqr As SqlDataReader
-        Dim vIni, vFin, consu, consut As Double
-        Dim ffin, ffin2, finic As String
+        Dim vIni, consu, consut As Double
+        Dim ffin, finic As String
         finic = fecha2sql(dfini)
         ffin = fecha2sql(dffin)
         equipo = Replace(equipo, "-", " ")
